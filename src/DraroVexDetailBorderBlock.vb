@@ -423,7 +423,60 @@ Public Class DraroVexDetailBorderBlock
 #End Region
 
 #Region "Graphics Related"
-
+    ''' <summary>
+    ''' Creates or refreshes the definition named getBlockName from copies of the detail, moved so the
+    ''' border's insertion point becomes the definition's origin. Earlier content is replaced. Without
+    ''' a transaction of the caller's, its own one is committed.
+    ''' </summary>
+    Friend Function getBlockTabRecFromSubEntities(Optional ByVal DocIsLocked As Boolean = False,
+                                                  Optional ByVal TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing) As Autodesk.AutoCAD.DatabaseServices.ObjectId
+        getBlockTabRecFromSubEntities = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
+        If Me.isValid Then
+            Dim AcadLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
+            Dim ownTrAct As Boolean = TrAct Is Nothing
+            Try
+                If DocIsLocked = False Then AcadLock = TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.LockDocument
+                If ownTrAct Then TrAct = Me.Database.TransactionManager.StartTransaction
+                Dim subEntIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = Me.DetailSubEntities
+                Dim blDef As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getBlockDef(TrAct, Me.Database, getBlockName, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                If blDef Is Nothing Then
+                    blDef = New Autodesk.AutoCAD.DatabaseServices.BlockTableRecord
+                    blDef.Name = getBlockName()
+                    Dim bt As Autodesk.AutoCAD.DatabaseServices.BlockTable = TrAct.GetObject(Me.Database.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                    bt.Add(blDef)
+                    TrAct.AddNewlyCreatedDBObject(blDef, True)
+                Else
+                    For Each oldID As Autodesk.AutoCAD.DatabaseServices.ObjectId In blDef
+                        TrAct.GetObject(oldID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite).Erase()
+                    Next
+                End If
+                If subEntIDs IsNot Nothing Then
+                    Dim idMap As New Autodesk.AutoCAD.DatabaseServices.IdMapping
+                    Me.Database.DeepCloneObjects(subEntIDs, blDef.ObjectId, idMap, False)
+                    Dim toOrigin As Autodesk.AutoCAD.Geometry.Matrix3d = Me.BlTransMat.Inverse
+                    For Each subEntID As Autodesk.AutoCAD.DatabaseServices.ObjectId In subEntIDs
+                        Dim copy As Autodesk.AutoCAD.DatabaseServices.Entity = TrAct.GetObject(idMap.Item(subEntID).Value, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                        copy.TransformBy(toOrigin)
+                    Next
+                End If
+                getBlockTabRecFromSubEntities = blDef.ObjectId
+                If ownTrAct Then TrAct.Commit()
+            Catch ex As Exception
+                Dim Msg As String = "Unknown error creating the block definition from the Detail-Border."
+                TORTERIOTools.TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated(Msg), "TORTERIO.DraroVexDetailBorderBlock.getBlockTabRecFromSubEntities", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error, False, Nothing)
+                getBlockTabRecFromSubEntities = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
+            Finally
+                If ownTrAct AndAlso TrAct IsNot Nothing Then
+                    TrAct.Dispose()
+                    TrAct = Nothing
+                End If
+                If AcadLock IsNot Nothing Then
+                    AcadLock.Dispose()
+                    AcadLock = Nothing
+                End If
+            End Try
+        End If
+    End Function
 #End Region
 
 #Region "private functions appToItem / Frees the ObjectId"

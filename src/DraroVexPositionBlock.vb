@@ -35,7 +35,7 @@ Public Class DraroVexPositionBlock
         MyBase.New(BlRefID)
     End Sub
 
-    Public Function updateDisplayAtPosition(ByRef AcadDoc As Document, ByVal DocIsLocked As Boolean) As Boolean
+    Public Function updateDisplayAtPosition(ByRef AcadDoc As Document, Optional ByVal DocIsLocked As Boolean = False) As Boolean
         updateDisplayAtPosition = False
         If isValid = True Then
             ' The old display is removed first, in its own lock and transaction. Otherwise two
