@@ -60,7 +60,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Property AllowNone As Boolean
 
         Friend Function FullMessage() As String
-            Dim m As String = Message
+            Dim m As String = Message.TrimEnd(" "c, ":"c)
             If AppendKeywordsToMessage AndAlso Keywords.Count > 0 Then m &= " [" & String.Join("/", Keywords.Select(Function(k) k.GlobalName)) & "]"
             If Keywords.Default.Length > 0 Then m &= " <" & Keywords.Default & ">"
             Return m & ": "
