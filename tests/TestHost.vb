@@ -64,8 +64,8 @@ Public Module TestHost
                 f.Close()
             ElseIf f.GetType.Name = "DialogForm" AndAlso fileName IsNot Nothing Then
                 Dim all As List(Of System.Windows.Forms.Control) = AllControls(f)
-                Dim box As System.Windows.Forms.Control = all.Find(Function(c) TypeOf c Is System.Windows.Forms.ComboBox AndAlso all.Exists(Function(l) TypeOf l Is System.Windows.Forms.Label AndAlso l.Text = "File name:" AndAlso l.Parent Is c.Parent))
-                box.Text = fileName
+                Dim label As System.Windows.Forms.Control = all.Find(Function(l) TypeOf l Is System.Windows.Forms.Label AndAlso l.Text = "File name:")
+                all.Find(Function(c) TypeOf c Is System.Windows.Forms.ComboBox AndAlso Math.Abs(c.Top - label.Top) < 10).Text = fileName
                 DirectCast(all.Find(Function(c) TypeOf c Is System.Windows.Forms.Button AndAlso (c.Text = "Save" OrElse c.Text = "Open")), System.Windows.Forms.Button).PerformClick()
             End If
         Next
