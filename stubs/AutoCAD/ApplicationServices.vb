@@ -38,11 +38,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Return pDatabase.TransactionManager
             End Get
         End Property
-        Public ReadOnly Property Name As String
-            Get
-                Return pDatabase.Filename
-            End Get
-        End Property
         Public ReadOnly Property CommandInProgress As String
             Get
                 Return pCommandInProgress

@@ -375,11 +375,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return v(v.Count - 1)
             End Get
         End Property
-        Public ReadOnly Property StartParam As Double
-            Get
-                Return 0
-            End Get
-        End Property
         Public ReadOnly Property EndParam As Double
             Get
                 Return Vertices().Count - 1
@@ -1081,11 +1076,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
             Return ext
         End Function
-        Public ReadOnly Property Extmin As Point3d
-            Get
-                Return ModelSpaceExtents().MinPoint
-            End Get
-        End Property
         Public ReadOnly Property Extmax As Point3d
             Get
                 Return ModelSpaceExtents().MaxPoint

@@ -298,9 +298,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub UpdateScreen()
         End Sub
 
-        Public Sub Regen()
-        End Sub
-
         ''' <summary>One answer from the input; Nothing for Esc.</summary>
         Friend Shared Function ReadAnswer(ByVal prompt As String) As String
             Console.Write(vbLf & prompt)
@@ -357,10 +354,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 End If
                 Return New PromptEntityResult(PromptStatus.OK, "", id)
             Loop
-        End Function
-
-        Public Function GetPoint(ByVal message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
         End Function
 
         Public Function GetPoint(ByVal options As PromptPointOptions) As PromptPointResult
@@ -474,7 +467,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
 
         Public Function GetSelection(ByVal options As PromptSelectionOptions, ByVal filter As SelectionFilter) As PromptSelectionResult
-            Dim s As String = ReadAnswer(If(options Is Nothing, "Select objects", options.MessageForAdding).TrimEnd(" "c, ":"c) & ": ")
+            Dim s As String = ReadAnswer(options.MessageForAdding.TrimEnd(" "c, ":"c) & ": ")
             If s Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
             Dim ids As New List(Of ObjectId)
             For Each w As String In s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
@@ -487,10 +480,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Next
             WriteMessage(vbLf & ids.Count & " found")
             Return Result(ids)
-        End Function
-
-        Public Function GetSelection(ByVal filter As SelectionFilter) As PromptSelectionResult
-            Return GetSelection(Nothing, filter)
         End Function
 
         Public Function SelectAll(ByVal filter As SelectionFilter) As PromptSelectionResult

@@ -6,27 +6,6 @@ Namespace Autodesk.AutoCAD.Geometry
 
 #Region "Points and vectors"
 
-    ''' <summary>2D point.</summary>
-    Public Structure Point2d
-        Private ReadOnly _x As Double, _y As Double
-        Public Sub New(x As Double, y As Double)
-            _x = x : _y = y
-        End Sub
-        Public ReadOnly Property X As Double
-            Get
-                Return _x
-            End Get
-        End Property
-        Public ReadOnly Property Y As Double
-            Get
-                Return _y
-            End Get
-        End Property
-        Public Overrides Function ToString() As String
-            Return String.Format(CultureInfo.InvariantCulture, "({0},{1})", _x, _y)
-        End Function
-    End Structure
-
     ''' <summary>3D point.</summary>
     Public Structure Point3d
         Private ReadOnly _x As Double, _y As Double, _z As Double
@@ -142,25 +121,11 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function DotProduct(v As Vector3d) As Double
             Return _x * v._x + _y * v._y + _z * v._z
         End Function
-        Public Function Negate() As Vector3d
-            Return New Vector3d(-_x, -_y, -_z)
-        End Function
-        Public Function MultiplyBy(d As Double) As Vector3d
-            Return New Vector3d(_x * d, _y * d, _z * d)
-        End Function
         ''' <summary>Linear part only (no translation).</summary>
         Public Function TransformBy(m As Matrix3d) As Vector3d
             Return New Vector3d(m(0, 0) * _x + m(0, 1) * _y + m(0, 2) * _z,
                                 m(1, 0) * _x + m(1, 1) * _y + m(1, 2) * _z,
                                 m(2, 0) * _x + m(2, 1) * _y + m(2, 2) * _z)
-        End Function
-        Public Function GetAngleTo(v As Vector3d) As Double
-            Dim l = Length * v.Length
-            If l = 0 Then Return 0
-            Return Math.Acos(Math.Max(-1.0, Math.Min(1.0, DotProduct(v) / l)))
-        End Function
-        Public Function IsZeroLength() As Boolean
-            Return Length < 0.0000000001
         End Function
         ''' <summary>Angle in [0, 2pi) from the plane's X axis (arbitrary axis rule) to the projection, CCW about the normal.</summary>
         Public Function AngleOnPlane(pl As Plane) As Double
@@ -186,13 +151,10 @@ Namespace Autodesk.AutoCAD.Geometry
             Return New Vector3d(a._x - b._x, a._y - b._y, a._z - b._z)
         End Operator
         Public Shared Operator -(a As Vector3d) As Vector3d
-            Return a.Negate()
+            Return New Vector3d(-a._x, -a._y, -a._z)
         End Operator
         Public Shared Operator *(a As Vector3d, d As Double) As Vector3d
-            Return a.MultiplyBy(d)
-        End Operator
-        Public Shared Operator *(d As Double, a As Vector3d) As Vector3d
-            Return a.MultiplyBy(d)
+            Return New Vector3d(a._x * d, a._y * d, a._z * d)
         End Operator
         Public Shared Operator /(a As Vector3d, d As Double) As Vector3d
             Return New Vector3d(a._x / d, a._y / d, a._z / d)
@@ -407,13 +369,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return New Matrix3d(r)
         End Operator
 
-        Public Function PreMultiplyBy(m As Matrix3d) As Matrix3d
-            Return m * Me
-        End Function
-        Public Function PostMultiplyBy(m As Matrix3d) As Matrix3d
-            Return Me * m
-        End Function
-
         Public Function IsEqualTo(m As Matrix3d) As Boolean
             Dim x = Values(), y = m.Values()
             For i = 0 To 15
@@ -421,36 +376,15 @@ Namespace Autodesk.AutoCAD.Geometry
             Next
             Return True
         End Function
-
-        Public Overrides Function ToString() As String
-            Dim v = Values()
-            Return String.Format(CultureInfo.InvariantCulture, "(({0},{1},{2},{3}),({4},{5},{6},{7}),({8},{9},{10},{11}),({12},{13},{14},{15}))",
-                                 v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), v(10), v(11), v(12), v(13), v(14), v(15))
-        End Function
     End Structure
 
 #End Region
 
 #Region "Plane and extents"
 
+    ''' <summary>The world XY plane.</summary>
     Public Class Plane
-        Private ReadOnly _origin As Point3d, _normal As Vector3d
-        Public Sub New()
-            Me.New(Point3d.Origin, Vector3d.ZAxis)
-        End Sub
-        Public Sub New(origin As Point3d, normal As Vector3d)
-            _origin = origin : _normal = normal.GetNormal()
-        End Sub
-        Public ReadOnly Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-        End Property
-        Public ReadOnly Property PointOnPlane As Point3d
-            Get
-                Return _origin
-            End Get
-        End Property
+        Public ReadOnly Property Normal As Vector3d = Vector3d.ZAxis
     End Class
 
     ''' <summary>Axis-aligned box; AddPoint/AddExtents grow it in place.</summary>
@@ -485,9 +419,6 @@ Namespace Autodesk.AutoCAD.Geometry
             AddPoint(ext._min)
             AddPoint(ext._max)
         End Sub
-        Public Overrides Function ToString() As String
-            Return "(" & _min.ToString() & "," & _max.ToString() & ")"
-        End Function
     End Structure
 
 #End Region
