@@ -1,6 +1,7 @@
 ' Stand-in for the CAD host's managed API (Autodesk.AutoCAD.DatabaseServices): an in-memory drawing written
 ' from the plug-in's calls. Objects, symbol tables, block references with attributes, curves and transactions
-' that undo on dispose without commit.
+' that undo on dispose without commit. A 3D solid is a union of axis-aligned boxes; a transform keeps the box
+' around the moved corners, so a turned solid grows.
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Runtime
 
