@@ -15,8 +15,6 @@ Namespace TORTERIOAcadConn
 
 #Region "Properties"
 
-        Private Shared pConnected As Boolean = False
-
         Public Shared ReadOnly Property ACadDocCOLL As DocumentCollection
             Get
                 Return Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager
@@ -55,12 +53,13 @@ Namespace TORTERIOAcadConn
 #Region "Methods"
 
         Public Shared Function AcConnect() As Boolean
-            pConnected = ACadDocCOLL IsNot Nothing
-            Return pConnected
+            Return ACadDocCOLL IsNot Nothing
         End Function
 
+        ''' <summary>
+        ''' Nothing is held between calls, so there is nothing to release.
+        ''' </summary>
         Public Shared Sub AcDisConnect()
-            pConnected = False
         End Sub
 
         Public Shared Sub AcSendMessage(ByVal Msg As String, Optional ByVal NewLineBefore As Boolean = True,

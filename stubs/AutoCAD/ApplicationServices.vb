@@ -92,8 +92,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     ''' <summary>The host's INSERT and COPY as Editor.Command runs them.</summary>
     Friend Class HostCommands
 
-        Private Shared Function AskPoint(ByVal answer As Object, ByVal prompt As String) As Point3d
-            If TypeOf answer Is Point3d Then Return DirectCast(answer, Point3d)
+        Private Shared Function AskPoint(ByVal prompt As String) As Point3d
             Do
                 Dim s As String = Editor.ReadAnswer(prompt)
                 If s Is Nothing Then Throw New Runtime.Exception("eUserBreak")
@@ -103,14 +102,14 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Loop
         End Function
 
-        Friend Shared Sub Insert(ByVal doc As Document, ByVal name As String, ByVal point As Object, ByVal scale As Double, ByVal rotationDeg As Double)
+        Friend Shared Sub Insert(ByVal doc As Document, ByVal name As String, ByVal scale As Double, ByVal rotationDeg As Double)
             Dim db As Database = doc.Database
             Dim btrId As ObjectId = db.BlockTable.Item(name)
             If btrId.IsNull Then
                 Console.Write(vbLf & "Block """ & name & """ not found.")
                 Throw New Runtime.Exception("eInvalidInput")
             End If
-            Dim pt As Point3d = AskPoint(point, "Specify insertion point: ")
+            Dim pt As Point3d = AskPoint("Specify insertion point: ")
             Dim btr As BlockTableRecord = DirectCast(btrId.Obj, BlockTableRecord)
             Dim values As New List(Of KeyValuePair(Of AttributeDefinition, String))
             Dim ask As Boolean = CInt(Core.Application.GetSystemVariable("ATTREQ")) = 1
@@ -138,9 +137,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Sub
 
         ''' <summary>One displaced copy of each object, attributes included.</summary>
-        Friend Shared Sub Copy(ByVal doc As Document, ByVal objects As SelectionSet, ByVal basePoint As Object, ByVal secondPoint As Object)
-            Dim p1 As Point3d = AskPoint(basePoint, "Specify base point: ")
-            Dim p2 As Point3d = AskPoint(secondPoint, "Specify second point: ")
+        Friend Shared Sub Copy(ByVal doc As Document, ByVal objects As SelectionSet)
+            Dim p1 As Point3d = AskPoint("Specify base point: ")
+            Dim p2 As Point3d = AskPoint("Specify second point: ")
             Dim ids As New ObjectIdCollection(objects.GetObjectIds)
             Using map As New IdMapping
                 doc.Database.DeepCloneObjects(ids, doc.Database.CurrentSpaceId, map, False)
@@ -160,7 +159,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
         Private Shared ReadOnly pDocuments As New DocumentCollection
         Friend Shared ReadOnly pQueue As New Queue(Of String)
         Private Shared ReadOnly pSysVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-            {"ATTREQ", 1}, {"OSMODE", 0}, {"ATTDIA", 0}, {"CMDECHO", 1}, {"FILEDIA", 1}}
+            {"ATTREQ", 1}, {"OSMODE", 0}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get

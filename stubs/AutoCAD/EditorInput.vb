@@ -385,7 +385,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                         value = defaultValue
                         Return New PromptResult(PromptStatus.OK)
                     End If
-                    If options.Keywords.Default.Length > 0 Then Return New PromptResult(PromptStatus.Keyword, options.Keywords.Default)
                     If options.AllowNone Then Return New PromptResult(PromptStatus.None)
                     Continue Do
                 End If
@@ -495,9 +494,9 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub Command(ByVal ParamArray parameter As Object())
             Select Case CStr(parameter(0)).ToUpper.TrimStart("_"c, "."c)
                 Case "-INSERT"
-                    HostCommands.Insert(pDocument, CStr(parameter(1)), parameter(2), CDbl(parameter(3)), CDbl(parameter(4)))
+                    HostCommands.Insert(pDocument, CStr(parameter(1)), CDbl(parameter(3)), CDbl(parameter(4)))
                 Case "COPY"
-                    HostCommands.Copy(pDocument, DirectCast(parameter(1), SelectionSet), parameter(3), parameter(4))
+                    HostCommands.Copy(pDocument, DirectCast(parameter(1), SelectionSet))
                 Case Else
                     Throw New Runtime.Exception("eInvalidInput")
             End Select
