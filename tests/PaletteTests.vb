@@ -12,6 +12,11 @@ Public Class PaletteTests
         Return GetType(DraroVexLoad).GetProperty("pMainPaletteSet", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
     End Function
 
+    ''' <summary>A control of the palette that InitializeValues_UserInterface builds.</summary>
+    Private Shared Function PaletteUI(Of T)(ByVal field As String) As T
+        Return GetType(DraroVexLoad).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+    End Function
+
     <Fact>
     Public Sub InitializeValues_UserInterface_PaletteWithTwoTabs()
         OpenDrawing()
@@ -19,16 +24,19 @@ Public Class PaletteTests
         p.Show()
         Dim tabs = DirectCast(p.Controls(0), TabControl)
         Assert.Equal({"DraroVex-Main", "App-Settings"}, tabs.TabPages.Cast(Of TabPage).Select(Function(t) t.Text))
-        Assert.IsType(Of UC_SectionDetailEntityControl)(tabs.TabPages(0).Controls(0))
-        Assert.IsType(Of UC_AppSettings)(tabs.TabPages(1).Controls(0))
-        Assert.NotNull(DirectCast(tabs.TabPages(0).Controls(0), UC_SectionDetailEntityControl).TSTRIP_SDB_Insert.Image)
+        Dim ui = PaletteUI(Of UC_SectionDetailEntityControl)("pMainUI")
+        Assert.Equal(tabs.TabPages(0).ClientSize, ui.Size)
+        Assert.NotNull(ui.TSTRIP_SDB_Insert.Image)
+        p.Activate(1)
+        Assert.IsType(Of UC_AppSettings.DraroVex_AppSettings)(PaletteUI(Of UC_AppSettings)("pAppSettingsUI").PG_AppSettings.SelectedObject)
     End Sub
 
     <Fact>
     Public Sub CommandButtons_QueueCommandsTheHostRuns()
         Dim doc = OpenDrawing()
         Run(Sub() Autodesk.AutoCAD.Runtime.ExtensionLoader.Load(PluginPath))
-        Dim ui As New UC_SectionDetailEntityControl
+        Palette()
+        Dim ui = PaletteUI(Of UC_SectionDetailEntityControl)("pMainUI")
         Dim buttons As ToolStripButton() = {ui.TSTRIP_SDB_Insert, ui.TSTRIP_SDB_Copy, ui.TSTRIP_SDB_CreateNewFromPosition,
             ui.TSTRIP_SP_Insert, ui.TSTRIP_SP_Copy, ui.TSTRIP_SP_Alignment, ui.TSTRIP_SP_RenumberStationID,
             ui.TSTRIP_SDR_UpdateDisplay, ui.TSTRIP_SDR_3DIntersectionsCreate, ui.TSTRIP_SDR_3DIntersectionsDelete, ui.TSTRIP_SDR_ExportCoords}
@@ -77,17 +85,25 @@ Public Class PaletteTests
         Next
     End Sub
 
+    ''' <summary>Saved as False before the palette is built, then set in the grid with its tab in front.</summary>
     <Fact>
     Public Sub MenuShowLabels_SwitchesButtonStyle()
         OpenDrawing()
+        PluginSettings.AppGlobal_MenuShowLabels = False
+        PluginSettings.Save()
+        For Each field As String In {"_pMainPaletteSet", "pMainUI", "pAppSettingsUI"}
+            GetType(DraroVexLoad).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
         Dim p = Palette()
-        p.Show()
-        Dim ui = DirectCast(DirectCast(p.Controls(0), TabControl).TabPages(0).Controls(0), UC_SectionDetailEntityControl)
-        Dim settings As New UC_AppSettings.DraroVex_AppSettings
-        settings.AppGlobal_MenuShowLabels = False
+        Dim ui = PaletteUI(Of UC_SectionDetailEntityControl)("pMainUI")
         Assert.Equal(ToolStripItemDisplayStyle.Image, ui.TSTRIP_SP_Alignment.DisplayStyle)
+        p.Show()
+        p.Activate(1)
+        Dim settings = DirectCast(PaletteUI(Of UC_AppSettings)("pAppSettingsUI").PG_AppSettings.SelectedObject, UC_AppSettings.DraroVex_AppSettings)
         settings.AppGlobal_MenuShowLabels = True
-        Assert.Equal(ToolStripItemDisplayStyle.ImageAndText, ui.TSTRIP_SP_Alignment.DisplayStyle)
+        Assert.Equal(ToolStripItemDisplayStyle.ImageAndText, ui.TSTRIP_SDB_Insert.DisplayStyle)
+        settings.AppGlobal_MenuShowLabels = False
+        Assert.Equal(ToolStripItemDisplayStyle.Image, ui.TSTRIP_SDR_ExportCoords.DisplayStyle)
         Assert.Equal(ToolStripItemDisplayStyle.Text, ui.CMD_ItemSelect.DisplayStyle)
     End Sub
 
