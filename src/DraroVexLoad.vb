@@ -394,7 +394,7 @@ Public Class DraroVexLoad
                 pSelBlID = DraroVexTools.selectBlockByUser(My.Settings.SectionDetailBorder_BLNAME, "Select SectionDetailBlock to copy: ", "This is not a block.", "This is not a Section-Detail-Block.", False)
                 If pSelBlID.IsValid Then
                     Dim sddb As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.getCreateItem(pSelBlID)
-                    Dim eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = sddb.DetailSubEntities
+                    Dim eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = If(sddb.DetailSubEntities, New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection)
 
                     ' A VB array declared with bound Count holds Count + 1 elements. The extra
                     ' last slot takes the border block itself, so it is copied along with its
@@ -1285,7 +1285,7 @@ Public Class DraroVexLoad
 
                     If Not sddb Is Nothing Then
 
-                        Dim eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = sddb.DetailSubEntities
+                        Dim eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = If(sddb.DetailSubEntities, New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection)
                         eIDs.Add(sddb.BlRefID)
 
                         ' The copy is shifted right so its left edge sits 10 units past the

@@ -28,6 +28,14 @@ Public Class CopyTests
     End Sub
 
     <Fact>
+    Public Sub CopySectionDetailBorder_EmptyBorder_CopiesBorderAlone()
+        Dim doc = OpenDrawing("INSERT DV_BORDER 0,0,0 DETAILID=D0 HANDLE=100", "INSERT DV_POSITION 500,0,0 DETAILID=D0 HANDLE=200")
+        Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CopySectionDetailBorder, "#100", "0,0", "200,0")
+        Assert.Equal(0, BoxesClosed)
+        Assert.Equal("D1", Att(Blocks(doc, "DV_BORDER").Find(Function(b) b.Position = New Point3d(200, 0, 0)), "DETAILID"))
+    End Sub
+
+    <Fact>
     Public Sub CopyPosition_CopiesMarkerWithItsValues()
         Dim doc = OpenDrawing(Detail)
         Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CopyPosition, "#100", "#103", "0,0", "5,5")

@@ -71,6 +71,17 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub CopySectionDetailBorderForPosition_EmptyBorder_BuildsEmptyDisplay()
+        Dim doc = OpenDrawing("INSERT DV_BORDER 0,0,0 DETAILID=D0 HANDLE=100", "INSERT DV_POSITION 500,0,0 DETAILID=D0 HANDLE=200")
+        Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CopySectionDetailBorderForPosition, "#200")
+        Assert.Equal(0, BoxesClosed)
+        Dim clone = Blocks(doc, "DV_BORDER").Find(Function(b) Att(b, "DETAILID") = "D1")
+        Assert.True(clone.Position.X > 500)
+        Assert.Equal("D1", Att(Blocks(doc, "DV_POSITION")(0), "DETAILID"))
+        Assert.Empty(Definition(Assert.Single(Blocks(doc, "DVAUTO_D1_" & Hex(clone.Handle.Value) & "_DISPLAY"))))
+    End Sub
+
+    <Fact>
     Public Sub CopySectionDetailBorderForPosition_NoBorderForId_LeavesDrawing()
         Dim doc = OpenDrawing(Detail)
         Dim before As Integer = Entities(Of Entity)(doc).Count
