@@ -9,12 +9,16 @@ Public Class PaletteTests
 
     Private Shared Function Palette() As Autodesk.AutoCAD.Windows.PaletteSet
         DraroVexLoad.DraroVexInitialize.InitializeValues_UserInterface()
-        Return GetType(DraroVexLoad).GetProperty("pMainPaletteSet", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Return PaletteUI(Of Autodesk.AutoCAD.Windows.PaletteSet)("_pMainPaletteSet")
     End Function
 
-    ''' <summary>A control of the palette that InitializeValues_UserInterface builds.</summary>
+    ''' <summary>The plug-in's shared field behind the palette that InitializeValues_UserInterface builds.</summary>
+    Private Shared Function PaletteField(ByVal field As String) As Reflection.FieldInfo
+        Return GetType(DraroVexLoad).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+    End Function
+
     Private Shared Function PaletteUI(Of T)(ByVal field As String) As T
-        Return GetType(DraroVexLoad).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Return PaletteField(field).GetValue(Nothing)
     End Function
 
     <Fact>
@@ -92,7 +96,7 @@ Public Class PaletteTests
         PluginSettings.AppGlobal_MenuShowLabels = False
         PluginSettings.Save()
         For Each field As String In {"_pMainPaletteSet", "pMainUI", "pAppSettingsUI"}
-            GetType(DraroVexLoad).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+            PaletteField(field).SetValue(Nothing, Nothing)
         Next
         Dim p = Palette()
         Dim ui = PaletteUI(Of UC_SectionDetailEntityControl)("pMainUI")
