@@ -407,7 +407,7 @@ Public Class DraroVexDetailBorderBlock
             selectItemsMultiple = selectItemsMultiple.Replace(SepChar & SepChar, SepChar)
         End While
         While selectItemsMultiple.StartsWith(SepChar)
-            selectItemsMultiple = Mid(selectItemsMultiple, selectItemsMultiple.Length - 1)
+            selectItemsMultiple = Mid(selectItemsMultiple, 2)
         End While
         While selectItemsMultiple.EndsWith(SepChar)
             selectItemsMultiple = Left(selectItemsMultiple, selectItemsMultiple.Length - 1)

@@ -1080,7 +1080,7 @@ Public Class DraroVexLoad
                                             End If
 
                                             For Each spvb As DraroVexPositionBlock In sDict.Values
-                                                Dim pblRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = DirectCast(pAcTrans.GetObject(spvb.BlRefID, OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockReference)
+                                                Dim pblRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = DirectCast(pAcTrans.GetObject(spvb.BlRefID, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.BlockReference)
 
                                                 Dim detailId As String = TORTERIOAcTools.BlockRefGetAttValue(pAcTrans, pblRef.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID)
                                                 ' The counter is zero-padded to the number of digits
@@ -1103,7 +1103,7 @@ Public Class DraroVexLoad
                                                 ' An empty prefix leaves the ID starting with the
                                                 ' separator. Those leading characters are stripped,
                                                 ' so "-D3-007" becomes "D3-007".
-                                                Do Until Not idnew.StartsWith(My.Settings.AppGlobal_IDSeperator)
+                                                Do Until My.Settings.AppGlobal_IDSeperator = "" OrElse Not idnew.StartsWith(My.Settings.AppGlobal_IDSeperator)
                                                     idnew = Mid(idnew, 2)
                                                 Loop
 
@@ -1132,7 +1132,7 @@ Public Class DraroVexLoad
 
                                     ElseIf TypeOf ent_Obj Is BlockReference Then
                                         'If the user selects single positions just renumber them in defined order
-                                        Dim pblRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = TryCast(ent_Obj, Autodesk.AutoCAD.DatabaseServices.BlockReference)
+                                        Dim pblRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = TryCast(pAcTrans.GetObject(ent_Obj.ObjectId, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.BlockReference)
 
                                         Dim spid As Autodesk.AutoCAD.DatabaseServices.ObjectId = ent_Obj.ObjectId
                                         Dim spvb As New DraroVexPositionBlock(spid)
@@ -1165,7 +1165,7 @@ Public Class DraroVexLoad
                                                 idnew = prefix & My.Settings.AppGlobal_IDSeperator & idone
                                             End If
 
-                                            Do Until Not idnew.StartsWith(My.Settings.AppGlobal_IDSeperator)
+                                            Do Until My.Settings.AppGlobal_IDSeperator = "" OrElse Not idnew.StartsWith(My.Settings.AppGlobal_IDSeperator)
                                                 idnew = Mid(idnew, 2)
                                             Loop
 
@@ -1424,7 +1424,7 @@ Public Class DraroVexLoad
                 pAcTrans.Dispose()
                 pAcTrans = Nothing
             Catch ex As Exception
-
+                ISHtools.TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated("Error while erasing the intersection solids."), "TORTERIO.DraroVexLoad.DraroVexCommands.DraroVex_eraseIntersections", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox, False, Nothing)
             Finally
                 If Not pAcTrans Is Nothing Then
                     pAcTrans.Dispose()
@@ -1448,7 +1448,6 @@ Public Class DraroVexLoad
                                                                             Autodesk.AutoCAD.Runtime.CommandFlags.NoPaperSpace Or
                                                                             Autodesk.AutoCAD.Runtime.CommandFlags.NoBlockEditor)>
         Public Shared Sub DraroVex_UpdateDisplay()
-            CommandCountID += 1
             CommandCountID += 1
 
             Dim msgLastID As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox)
@@ -1669,7 +1668,7 @@ Public Class DraroVexLoad
                                                             txtLine = txtLine & CsvChar & sta1.StationID & CsvChar & CsvSep
                                                             txtLine = txtLine & sta1.AttPosStart_XYZ & CsvSep
                                                             txtLine = txtLine & sta1.AttPosEnd_XYZ & CsvSep
-                                                            txtLine = txtLine & sta1.AttDistLengthStr & CsvSep
+                                                            txtLine = txtLine & sta1.AttDistLengthStr
                                                             fil.WriteLine(txtLine)
                                                         End If
                                                     Next
@@ -1677,6 +1676,7 @@ Public Class DraroVexLoad
                                                     fil.Close()
 
                                                 Catch ex As Exception
+                                                    If fil IsNot Nothing Then fil.Close()
                                                     msg = TORTERIOTranslate.getStringTranslated("Error writing CSV-file, function cancelled!" & vbNewLine & fileName)
                                                     ISHtools.TORTERIOMessaging.MessageAdd(msg, "TORTERIO.DraroVexLoad.DraroVexCommands.DraroVex_exportCoordinates", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox, False, Nothing)
                                                 End Try

@@ -459,7 +459,7 @@ Public Class DraroVexPositionBlock
             Get
                 ' Empty X, Y and Z fields when no START attribute exists. The first START tag
                 ' found is used.
-                AttPosStart_XYZ = ";;" 'default
+                AttPosStart_XYZ = My.Settings.PntExport_CsvSep & My.Settings.PntExport_CsvSep 'default
                 If hasAttPositions = True Then
                     For Each SelAttPos As myAttPosition In pAttPositions
                         If SelAttPos.AttTag.ToUpper = My.Settings.PntExport_AttTag_START.ToUpper Then
@@ -474,7 +474,7 @@ Public Class DraroVexPositionBlock
             Get
                 ' Empty X, Y and Z fields when no END attribute exists. The first END tag found is
                 ' used.
-                AttPosEnd_XYZ = ";;" 'default
+                AttPosEnd_XYZ = My.Settings.PntExport_CsvSep & My.Settings.PntExport_CsvSep 'default
                 If hasAttPositions = True Then
                     For Each SelAttPos As myAttPosition In pAttPositions
                         If SelAttPos.AttTag.ToUpper = My.Settings.PntExport_AttTag_END.ToUpper Then

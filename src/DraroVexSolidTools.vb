@@ -121,9 +121,10 @@ Public Class DraroVexSolidTools
                         ' dies ist die Vereinigungsmethode, die zuverlässig funktioniert
                         TargetSolid.BooleanOperation(BooleanOperationType.BoolUnite, TargetSolidSource)
                     Catch ex As Exception
-                        ' A failed union is only printed; that partner's overlap is then missing
+                        ' A failed union is reported; that partner's overlap is then missing
                         ' from the result while the rest continues.
-                        Debug.Print("Error running _UNION for 3D-Solids")
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated("Error running _UNION for 3D-Solids"), "TORTERIO.DraroVexSolidTools.createIntersectionSolid", ex,
+                                                                 TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox, False, Nothing)
                     End Try
                 Next scnt
             End If
@@ -487,7 +488,7 @@ Public Class DraroVexSolidTools
                 For Each Obj In ExplodedObjects
                     If Obj.GetType.Equals(GetType(Line)) Then
                         ' LINE found
-                        If CType(Obj, Line).Layer.ToUpper = "ANKERBEREICH" Then DestColl.Add(Obj)
+                        If CType(Obj, Line).Layer.ToUpper = "ANKERBEREICH" Then DestColl.Add(Obj) Else Obj.Dispose()
                     ElseIf Obj.GetType.Equals(GetType(BlockReference)) Then
                         pBlockObj = Obj
                         getLineObjects(pBlockObj, DestColl)
@@ -535,7 +536,7 @@ Public Class DraroVexSolidTools
                     For Each Obj In ExplodedObjects
                         If Obj.GetType.Equals(GetType(Line)) Then
                             ' LINE found
-                            If CType(Obj, Line).Layer.ToUpper = pLayer Then pAppSubEnt.setLineEnt(Obj)
+                            If CType(Obj, Line).Layer.ToUpper = pLayer Then pAppSubEnt.setLineEnt(Obj) Else Obj.Dispose()
                         ElseIf Obj.GetType.Equals(GetType(Solid3d)) Then
                             ' 3DSOLID found
                             pAppSubEnt.setSolidEnt(Obj)
@@ -548,7 +549,8 @@ Public Class DraroVexSolidTools
                         End If
                     Next
                 Catch ex As Exception
-                    Debug.Print("Error getting SubEnts: " & ex.Message)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated("Error getting SubEnts: ") & ex.Message, "TORTERIO.DraroVexSolidTools.getSubObjects", ex,
+                                                             TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox, False, Nothing)
                 End Try
 
                 If pAppSubEnt.IsValid Then

@@ -172,6 +172,8 @@ Public Class DraroVexTools
                                                                           "(" & Format(LineCurve.GetDistanceAtParameter(LineCurve.EndParam), "#.##") & ")", _
                                                                           True, False, True)
                                         End If
+                                    Else
+                                        Exit Do
                                     End If
                                 End If
                             Loop

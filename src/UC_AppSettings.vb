@@ -143,7 +143,7 @@ Public Class UC_AppSettings
                         Serializer = New System.Xml.Serialization.XmlSerializer(GetType(DraroVex_AppSettings))
                         ' FileMode.Open requires the file to exist. A file removed after the check
                         ' above throws here and ends in the Catch.
-                        tFile = New IO.FileStream(tFile2Load, IO.FileMode.Open)
+                        tFile = New IO.FileStream(tFile2Load, IO.FileMode.Open, IO.FileAccess.Read)
                         ' The serializer creates a new instance through the parameterless
                         ' constructor. It then assigns each element of the file through the public
                         ' property setters, so every imported value passes the same checks as a

@@ -191,7 +191,7 @@ Public Class UC_SectionDetailEntityControl
             End If
 
         Catch ex As System.Exception
-            Debug.Print("error while selecting an object")
+            TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated("Error while selecting an object."), "TORTERIO.UC_SectionDetailEntityControl.CMD_ItemSelect_Click", ex, TORTERIOMessaging.MsgTypes.MsgBox, True)
         Finally
             If tr IsNot Nothing Then
                 tr.Dispose()
@@ -331,14 +331,14 @@ Public Class UC_SectionDetailEntityControl
                     doc.Editor.UpdateScreen()
 
                     ' update the block display: need a new transaction
-                    Dim posBlock As DraroVexPositionBlock = New DraroVexPositionBlock(objPosBlock.ObjectId)
+                    Dim posBlock As DraroVexPositionBlock = New DraroVexPositionBlock(pSelectedObjID)
                     If posBlock IsNot Nothing Then
                         posBlock.updateDisplayAtPosition(doc)
                     End If
 
                     ' Try to find a SectionDetail on location of object:
                     ' The Position-block has no reference to it's parent SectionDetail!
-                    Dim detailBorderBlock As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.findDetailBorderBlock(doc.Database, objPosBlock.Position)
+                    Dim detailBorderBlock As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.findDetailBorderBlock(doc.Database, posBlock.BlRefInsPnt)
                     If detailBorderBlock IsNot Nothing Then
                         ' ok, found a SectionDetail
                         ' check if block is valid

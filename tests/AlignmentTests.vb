@@ -9,7 +9,8 @@ Public Class AlignmentTests
     Private Shared ReadOnly Alignment As String() = {
         "PLINE 0,0 100,0 HANDLE=200",
         "INSERT DV_BORDER 0,-200,0 DETAILID=D0 HANDLE=300",
-        "INSERT DV_BORDER 200,-200,0 DETAILID=D1 HANDLE=301"}
+        "INSERT DV_BORDER 200,-200,0 DETAILID=D1 HANDLE=301",
+        "INSERT DV_BORDER 400,-200,0 DETAILID=;X HANDLE=302"}
 
     Private Shared Function Axes(ByVal br As BlockReference) As String
         Dim cs As CoordinateSystem3d = br.BlockTransform.CoordinateSystem3d
@@ -30,6 +31,9 @@ Public Class AlignmentTests
         Assert.Equal("(0,-1,0) (1,0,0) (0,0,1)", Axes(marks(3)))
         Assert.Equal("(1,0,0) (0,1,0) (0,0,1)", Axes(marks(6)))
         Assert.Equal("N", PluginSettings.PositionBlock_AlongPath_LastSelectedDisplayDetails)
+        ' An ID that starts with the list's separator loses only that separator.
+        Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CreatePositionAlongAlignment, "#200", "", "", "", "", "N", "#302", "#300", "X", "")
+        Assert.Equal("X;D0", PluginSettings.PositionBlock_AlongPath_LastSelectedSDBIDs)
     End Sub
 
     <Fact>
@@ -38,6 +42,8 @@ Public Class AlignmentTests
         Dim out As String = Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CreatePositionAlongAlignment, "#200", "M", "250", "20", "E", "50", "YZ", "#301", "X", "N")
         Assert.Contains("Value has to be <= length of curve (100)", out)
         Assert.Equal({20.0, 70}, Blocks(doc, "DV_POSITION").Select(Function(m) m.Position.X))
+        out = Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_CreatePositionAlongAlignment, "#200", "M", "^C")
+        Assert.Contains("No valid starting-station selected, function cancelled!", out)
     End Sub
 
     <Fact>
@@ -61,6 +67,9 @@ Public Class AlignmentTests
                               "INSERT DV_POSITION 300,10,0 DETAILID=D5 HANDLE=402")
         Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_RenumberPositionIDs, "None", "1", "2", "#402", "#401", "")
         Assert.Equal({"D5-02", "01"}, Blocks(doc, "DV_POSITION").Select(Function(m) Att(m, "STATIONID")))
+        PluginSettings.AppGlobal_IDSeperator = ""
+        Run(AddressOf DraroVexLoad.DraroVexCommands.DraroVex_RenumberPositionIDs, "None", "1", "2", "#401", "")
+        Assert.Equal("D501", Att(Blocks(doc, "DV_POSITION")(0), "STATIONID"))
     End Sub
 
     <Fact>

@@ -24,10 +24,10 @@ Public Class ExportTests
         Dim csv As String = IO.Path.Combine(IO.Path.GetTempPath, "export-" & Guid.NewGuid.ToString & ".csv")
         RunWithFile(csv, AddressOf DraroVexLoad.DraroVexCommands.DraroVex_exportCoordinates, "#200", "ALL")
         Assert.Equal({"""Station-ID"";""Anker"";""Start X"";""Start Y"";""Start Z"";""Ende X"";""Ende Y"";""Ende Z"";""Laenge""",
-                      """P1"";""A1"";30.000;20.000;0.000;26.000;23.000;0.000;5.000;",
-                      """P1"";""A2"";20.000;20.123;0.000;;;;""invalid"";",
-                      """P2"";""A1"";170.000;20.000;0.000;173.000;24.000;0.000;5.000;",
-                      """P2"";""A2"";170.123;30.000;0.000;;;;""invalid"";"}, IO.File.ReadAllLines(csv))
+                      """P1"";""A1"";30.000;20.000;0.000;26.000;23.000;0.000;5.000",
+                      """P1"";""A2"";20.000;20.123;0.000;;;;""invalid""",
+                      """P2"";""A1"";170.000;20.000;0.000;173.000;24.000;0.000;5.000",
+                      """P2"";""A2"";170.123;30.000;0.000;;;;""invalid"""}, IO.File.ReadAllLines(csv))
         Assert.Equal(before, Entities(Of Entity)(doc).Count)
     End Sub
 
@@ -52,6 +52,8 @@ Public Class ExportTests
             Assert.Equal("20.0;-280.0;0.0", att.AttPosStart_XYZ)
             Assert.Equal(";;", att.AttPosEnd_XYZ)
             Assert.Equal("""invalid""", att.AttDistLengthStr)
+            PluginSettings.PntExport_CsvSep = ","
+            Assert.Equal(",,", att.AttPosEnd_XYZ)
         End Using
     End Sub
 

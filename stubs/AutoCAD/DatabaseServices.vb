@@ -332,6 +332,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub Unhighlight()
         End Sub
         Public Sub RecordGraphicsModified(ByVal setModified As Boolean)
+            If pDatabase IsNot Nothing AndAlso Not pWriteEnabled Then Throw New Runtime.Exception("eNotOpenForWrite")
         End Sub
 
         Friend Shared Function ExtentsOf(ByVal pts As IEnumerable(Of Point3d)) As Extents3d
@@ -1089,7 +1090,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If obj.pHandle = 0 Then obj.pHandle = pNextHandle
             pNextHandle = Math.Max(pNextHandle, obj.pHandle + 1)
             obj.pOwnerId = owner
-            obj.pWriteEnabled = True
+            obj.pWriteEnabled = pTransactionManager.TopTransaction IsNot Nothing
             pObjects.Add(obj)
             If pTransactionManager.TopTransaction IsNot Nothing Then pTransactionManager.TopTransaction.pAdded.Add(obj)
             RaiseEvent ObjectAppended(Me, New ObjectEventArgs(obj))
@@ -1257,6 +1258,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If pManager.TopTransaction IsNot Me Then Throw New Runtime.Exception("eNotTopTransaction")
             pEnded = True
             pManager.pStack.Remove(Me)
+            ' The outermost transaction closes what it opened; opened again, an object starts read-only.
+            If pManager.pStack.Count = 0 Then
+                For Each o As DBObject In pSnapshots.Keys.Concat(pAdded)
+                    o.pWriteEnabled = False
+                Next
+            End If
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
