@@ -6,6 +6,16 @@ Imports Xunit
 
 ''' <summary>Jobs 15 to 17: the palette behind the licence check, its buttons, rotation and labels.</summary>
 Public Class PaletteTests
+    Implements IDisposable
+
+    ''' <summary>After each test the palette and its controls are disposed and dropped, so Mono's finalizers find none at exit.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each field As String In {"pMainUI", "pAppSettingsUI", "_pMainPaletteSet"}
+            Dim previous As IDisposable = PaletteField(field).GetValue(Nothing)
+            If previous IsNot Nothing Then previous.Dispose()
+            PaletteField(field).SetValue(Nothing, Nothing)
+        Next
+    End Sub
 
     Private Shared Function Palette() As Autodesk.AutoCAD.Windows.PaletteSet
         DraroVexLoad.DraroVexInitialize.InitializeValues_UserInterface()
@@ -63,10 +73,11 @@ Public Class PaletteTests
         Dim doc = OpenDrawing("INSERT DV_BORDER 0,-200,0 DETAILID=D0 HANDLE=300", "LINE 10,-190,0 20,-190,0",
                               "INSERT DV_POSITION 50,0,0 DETAILID=D0 HANDLE=400")
         PluginSettings.AppGlobal_AngUnits = unit
-        Dim ui As New UC_SectionDetailEntityControl
-        Run(Sub() ui.CMD_ItemSelect.PerformClick(), "#400")
-        ui.TXT_DeltaAngle.Text = delta
-        Run(Sub() ui.CMD_ItemRotateZP.PerformClick())
+        Using ui As New UC_SectionDetailEntityControl
+            Run(Sub() ui.CMD_ItemSelect.PerformClick(), "#400")
+            ui.TXT_DeltaAngle.Text = delta
+            Run(Sub() ui.CMD_ItemRotateZP.PerformClick())
+        End Using
         Dim x As Vector3d = Blocks(doc, "DV_POSITION")(0).BlockTransform.CoordinateSystem3d.Xaxis
         Assert.True((x - Vector3d.YAxis).Length < 0.000001, x.ToString)
         Dim display = Assert.Single(Blocks(doc, "DVAUTO_D0_300_DISPLAY"))
@@ -76,17 +87,18 @@ Public Class PaletteTests
     <Fact>
     Public Sub RotatePosition_XPlusAndRefusedDelta()
         Dim doc = OpenDrawing("INSERT DV_POSITION 50,0,0 DETAILID=D0 HANDLE=400")
-        Dim ui As New UC_SectionDetailEntityControl
-        Run(Sub() ui.CMD_ItemSelect.PerformClick(), "#400")
-        ui.TXT_DeltaAngle.Text = "90"
-        Run(Sub() ui.CMD_ItemRotateXP.PerformClick())
-        Assert.True((Blocks(doc, "DV_POSITION")(0).BlockTransform.CoordinateSystem3d.Yaxis - Vector3d.ZAxis).Length < 0.000001)
-        For Each bad As String In {"0", "abc"}
-            ui.TXT_DeltaAngle.Text = bad
-            Dim before As Matrix3d = Blocks(doc, "DV_POSITION")(0).BlockTransform
-            Assert.Contains("Value of DeltaAngle has to be > 0.0", Run(Sub() ui.CMD_ItemRotateZM.PerformClick()))
-            Assert.True(before.IsEqualTo(Blocks(doc, "DV_POSITION")(0).BlockTransform))
-        Next
+        Using ui As New UC_SectionDetailEntityControl
+            Run(Sub() ui.CMD_ItemSelect.PerformClick(), "#400")
+            ui.TXT_DeltaAngle.Text = "90"
+            Run(Sub() ui.CMD_ItemRotateXP.PerformClick())
+            Assert.True((Blocks(doc, "DV_POSITION")(0).BlockTransform.CoordinateSystem3d.Yaxis - Vector3d.ZAxis).Length < 0.000001)
+            For Each bad As String In {"0", "abc"}
+                ui.TXT_DeltaAngle.Text = bad
+                Dim before As Matrix3d = Blocks(doc, "DV_POSITION")(0).BlockTransform
+                Assert.Contains("Value of DeltaAngle has to be > 0.0", Run(Sub() ui.CMD_ItemRotateZM.PerformClick()))
+                Assert.True(before.IsEqualTo(Blocks(doc, "DV_POSITION")(0).BlockTransform))
+            Next
+        End Using
     End Sub
 
     ''' <summary>Saved as False before the palette is built, then set in the grid with its tab in front.</summary>
@@ -95,9 +107,6 @@ Public Class PaletteTests
         OpenDrawing()
         PluginSettings.AppGlobal_MenuShowLabels = False
         PluginSettings.Save()
-        For Each field As String In {"_pMainPaletteSet", "pMainUI", "pAppSettingsUI"}
-            PaletteField(field).SetValue(Nothing, Nothing)
-        Next
         Dim p = Palette()
         Dim ui = PaletteUI(Of UC_SectionDetailEntityControl)("pMainUI")
         Assert.Equal(ToolStripItemDisplayStyle.Image, ui.TSTRIP_SP_Alignment.DisplayStyle)
