@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 8 and 9: positions along an alignment and renumbering, and the rules they rest on.</summary>
+''' <summary>Positions along an alignment and renumbering, and the rules they rest on.</summary>
 Public Class AlignmentTests
 
     Private Shared ReadOnly Alignment As String() = {

@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 4 and 6: new border and new position, and the rules they rest on.</summary>
+''' <summary>New border and new position, and the rules they rest on.</summary>
 Public Class BorderAndPositionTests
 
     <Fact>

@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 5 and 7: copying a border with its detail and copying a position.</summary>
+''' <summary>Copying a border with its detail and copying a position.</summary>
 Public Class CopyTests
 
     Private Shared ReadOnly Detail As String() = {

@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 10 and 11 and the displays of job 8: a position's display of its border's detail.</summary>
+''' <summary>A position's display of its border's detail.</summary>
 Public Class DisplayTests
 
     Private Shared ReadOnly Detail As String() = {

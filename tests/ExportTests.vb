@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Job 14: the CSV export of anchor coordinates along an alignment, and its rules.</summary>
+''' <summary>The CSV export of anchor coordinates along an alignment, and its rules.</summary>
 Public Class ExportTests
 
     Private Shared ReadOnly Anchors As String() = {

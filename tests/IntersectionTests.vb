@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 12 and 13: 3D intersections between displays, found and erased.</summary>
+''' <summary>3D intersections between displays, found and erased.</summary>
 Public Class IntersectionTests
 
     Private Shared ReadOnly Displays As String() = {

@@ -1,7 +1,7 @@
 Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Xunit
 
-''' <summary>Jobs 1 to 3: load, the palette command while unlicensed, unload.</summary>
+''' <summary>Load, the palette command while unlicensed, unload.</summary>
 Public Class LoadTests
 
     <Fact>

@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 15 to 17: the palette behind the licence check, its buttons, rotation and labels.</summary>
+''' <summary>The palette behind the licence check, its buttons, rotation and labels.</summary>
 Public Class PaletteTests
     Implements IDisposable
 

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports TORTERIO
 Imports Xunit
 
-''' <summary>Jobs 18 and 19: the settings grid, its rules, and the XML export and import.</summary>
+''' <summary>The settings grid, its rules, and the XML export and import.</summary>
 Public Class SettingsTests
 
     Private Shared Function ShownSettingsTab() As UC_AppSettings
