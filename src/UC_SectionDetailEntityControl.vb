@@ -204,7 +204,7 @@ Public Class UC_SectionDetailEntityControl
     ''' <summary>
     ''' The Z+ button passes deltaX = -1, which rotate code turns into a positive angle about Z.
     ''' </summary>
-    Private Sub CMD_ItemRotateA_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateZP.Click
+    Private Sub CMD_ItemRotateZP_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateZP.Click
         '----------------------------------------------------
         ' ITEM ROTATION
         ' - a single rotation movement will be set to the item
@@ -214,7 +214,7 @@ Public Class UC_SectionDetailEntityControl
     ''' <summary>
     ''' The X- button passes deltaY = -1, a negative angle about X.
     ''' </summary>
-    Private Sub CMD_ItemRotateW_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateXM.Click
+    Private Sub CMD_ItemRotateXM_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateXM.Click
         '----------------------------------------------------
         ' ITEM ROTATION
         ' - a single rotation movement will be set to the item
@@ -224,7 +224,7 @@ Public Class UC_SectionDetailEntityControl
     ''' <summary>
     ''' The Z- button passes deltaX = +1, a negative angle about Z.
     ''' </summary>
-    Private Sub CMD_ItemRotateS_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateZM.Click
+    Private Sub CMD_ItemRotateZM_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateZM.Click
         '----------------------------------------------------
         ' ITEM ROTATION
         ' - a single rotation movement will be set to the item
@@ -234,7 +234,7 @@ Public Class UC_SectionDetailEntityControl
     ''' <summary>
     ''' The X+ button passes deltaY = +1, a positive angle about X.
     ''' </summary>
-    Private Sub CMD_ItemRotateY_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateXP.Click
+    Private Sub CMD_ItemRotateXP_Click(sender As Object, e As EventArgs) Handles CMD_ItemRotateXP.Click
         '----------------------------------------------------
         ' ITEM ROTATION
         ' - a single rotation movement will be set to the item
