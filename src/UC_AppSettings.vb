@@ -36,14 +36,14 @@ Public Class UC_AppSettings
         ' This is the ID of the newest error message before the export starts. The Finally block
         ' shows only errors added after it, so each failure path just adds a message and all of
         ' them are shown together once.
-        Dim lastMsgType As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError)
+        Dim lastMsgID As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError)
         Dim tFile As IO.FileStream = Nothing
 
         Try
             Dim tSerializer As System.Xml.Serialization.XmlSerializer
             Dim tFBDialog As System.Windows.Forms.SaveFileDialog
             Dim tDlgResult As System.Windows.Forms.DialogResult
-            Dim tFile2Load As String
+            Dim tFile2Save As String
             Dim tDirect2Create As String
 
             Try
@@ -58,15 +58,15 @@ Public Class UC_AppSettings
                 tDlgResult = tFBDialog.ShowDialog()
 
                 If tDlgResult = DialogResult.OK Then
-                    tFile2Load = tFBDialog.FileName
+                    tFile2Save = tFBDialog.FileName
                     ' The dialog has already asked before overwriting, so the existing file is
                     ' removed here. The check below stops the export with a message if the file is
                     ' still present.
-                    If My.Computer.FileSystem.FileExists(tFile2Load) Then
+                    If My.Computer.FileSystem.FileExists(tFile2Save) Then
                         ' delete exists file
-                        My.Computer.FileSystem.DeleteFile(tFile2Load)
+                        My.Computer.FileSystem.DeleteFile(tFile2Save)
                     End If
-                    If My.Computer.FileSystem.FileExists(tFile2Load) = False Then
+                    If My.Computer.FileSystem.FileExists(tFile2Save) = False Then
                         ' file does not exist, create folder if necessary
                         tDirect2Create = My.Computer.FileSystem.GetParentPath(tFBDialog.FileName)
                         ' The parent folder is created when missing. If it still does not exist
@@ -81,7 +81,7 @@ Public Class UC_AppSettings
                             tSerializer = New System.Xml.Serialization.XmlSerializer(GetType(DraroVex_AppSettings))
                             ' FileMode.CreateNew fails if the file exists, which is why a file the
                             ' user confirmed for overwrite is deleted above.
-                            tFile = New System.IO.FileStream(tFile2Load, IO.FileMode.CreateNew)
+                            tFile = New System.IO.FileStream(tFile2Save, IO.FileMode.CreateNew)
                             tSerializer.Serialize(tFile, pSharedAppSettings)
                         Else
                             TORTERIOMessaging.MessageAdd(TORTERIOTranslate.getStringTranslated("Folder can't be created, function cancelled.") & vbNewLine & tDirect2Create,
@@ -106,8 +106,8 @@ Public Class UC_AppSettings
                 tFile = Nothing
             End If
 
-            If lastMsgType < TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError) Then
-                TORTERIOMessaging.MessagesShow(lastMsgType, TORTERIOMessaging.MsgTypes.MsgError, Nothing, False, False)
+            If lastMsgID < TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError) Then
+                TORTERIOMessaging.MessagesShow(lastMsgID, TORTERIOMessaging.MsgTypes.MsgError, Nothing, False, False)
             End If
         End Try
 
@@ -118,7 +118,7 @@ Public Class UC_AppSettings
         Dim tFile As IO.FileStream = Nothing
         ' This is the same baseline as in the export: only errors added after this point are shown
         ' in Finally.
-        Dim lastMsgType As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError)
+        Dim lastMsgID As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError)
 
         Try
             Dim tFBDialog As System.Windows.Forms.OpenFileDialog
@@ -177,8 +177,8 @@ Public Class UC_AppSettings
                 tFile = Nothing
             End If
 
-            If lastMsgType < TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError) Then
-                TORTERIOMessaging.MessagesShow(lastMsgType, TORTERIOMessaging.MsgTypes.MsgError, Nothing, False, False)
+            If lastMsgID < TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.MsgError) Then
+                TORTERIOMessaging.MessagesShow(lastMsgID, TORTERIOMessaging.MsgTypes.MsgError, Nothing, False, False)
             End If
         End Try
 
@@ -707,11 +707,11 @@ Public Class UC_AppSettings
         Private Class AngleTypeConverter
             Inherits System.ComponentModel.StringConverter
 
-            Dim pArr() As String
+            Dim pAngUnitOptions() As String
 
             Public Sub New()
                 'get angular units from settings (Values are stored as string, separated by ; 
-                pArr = Split(My.Settings.AppGlobal_AngUnitOptions, ";")
+                pAngUnitOptions = Split(My.Settings.AppGlobal_AngUnitOptions, ";")
             End Sub
 
             ''' <summary>
@@ -724,7 +724,7 @@ Public Class UC_AppSettings
             End Function
 
             Public Overloads Overrides Function GetStandardValues(context As System.ComponentModel.ITypeDescriptorContext) As StandardValuesCollection
-                Return New StandardValuesCollection(pArr)
+                Return New StandardValuesCollection(pAngUnitOptions)
             End Function
 
             ' Set Value if acceptable 
@@ -734,11 +734,9 @@ Public Class UC_AppSettings
                 ' receives the current value and nothing changes. Example: with options "deg;rad",
                 ' typing "grad" keeps the stored unit.
                 Dim result As String = My.Settings.AppGlobal_AngUnits
-                Dim fi As Boolean = True
-                For i As Integer = pArr.GetLowerBound(0) To pArr.GetUpperBound(0)
-                    If pArr(i) = CStr(value) Then
-                        result = pArr(i)
-                        fi = False
+                For i As Integer = pAngUnitOptions.GetLowerBound(0) To pAngUnitOptions.GetUpperBound(0)
+                    If pAngUnitOptions(i) = CStr(value) Then
+                        result = pAngUnitOptions(i)
                         Exit For
                     End If
                 Next
@@ -753,16 +751,16 @@ Public Class UC_AppSettings
                 ' A value found in the list is returned as that entry, whatever destinationType
                 ' asks for.
                 Dim result As String = My.Settings.AppGlobal_AngUnits
-                Dim fi As Boolean = True
-                For i As Integer = pArr.GetLowerBound(0) To pArr.GetUpperBound(0)
-                    If pArr(i).ToString = CStr(value) Then
-                        result = pArr(i)
-                        fi = False
+                Dim notFound As Boolean = True
+                For i As Integer = pAngUnitOptions.GetLowerBound(0) To pAngUnitOptions.GetUpperBound(0)
+                    If pAngUnitOptions(i) = CStr(value) Then
+                        result = pAngUnitOptions(i)
+                        notFound = False
                         Exit For
                     End If
                 Next
                 ' Only values outside the option list reach the base conversion.
-                If fi = True Then
+                If notFound = True Then
                     result = MyBase.ConvertTo(context, culture, value, destinationType)
                 End If
                 Return result
