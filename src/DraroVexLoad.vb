@@ -1378,7 +1378,7 @@ Public Class DraroVexLoad
 
             Dim msgLastID As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox)
             Try
-                DraroVexSolidTools.SolidIntersections_Test03()
+                DraroVexSolidTools.SolidIntersections()
             Catch ex As Exception
                 ISHtools.TORTERIOMessaging.MessageAdd("Unknown error in 'findIntersections'.", "TORTERIO.DraroVexLoad.DraroVexCommands.DraroVex_findIntersections",
                                                          ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgBox, False, Nothing)

@@ -314,7 +314,7 @@ Public Class DraroVexSolidTools
 
     End Class
 
-    Public Shared Sub SolidIntersections_Test03()
+    Public Shared Sub SolidIntersections()
         Dim pDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
         Dim pDocLock As DocumentLock = Nothing
         Dim TrAct As Transaction = Nothing
@@ -328,10 +328,10 @@ Public Class DraroVexSolidTools
 
             Dim pModSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, pDoc.Database, OpenMode.ForWrite)
 
-            Dim ModSpaceCmds As Boolean = True
+            Dim cont As Boolean = True
             ' Each stage below runs only while this flag is still true, so the first empty or
             ' failed stage skips everything after it.
-            If ModSpaceCmds Then
+            If cont Then
 
                 ' Only blocks whose names match prefix, wildcard, suffix are offered for
                 ' selection.
@@ -342,57 +342,56 @@ Public Class DraroVexSolidTools
                         ' Only block references are used; other selected types are skipped.
                         If pID.IsValid AndAlso Not pID.IsErased AndAlso pID.ObjectClass.DxfName = "INSERT" Then
                             Dim pBlRef As BlockReference = TrAct.GetObject(pID, OpenMode.ForRead)
-                            Dim pBlRefName As String = pBlRef.Name
                             getSubObjects(pBlRef, pAppSubEntList)
                         End If
                     Next
                 Else
                     TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(TORTERIOTranslate.getStringTranslated("No objects selected, process cancelled."), True, False, True)
-                    ModSpaceCmds = False
+                    cont = False
                 End If
 
             End If
 
             Dim pSubEntsFound As Integer = pAppSubEntList.Count
             ' An empty list ends the run here with a message.
-            If ModSpaceCmds Then ModSpaceCmds = pSubEntsFound > 0
-            If ModSpaceCmds Then
+            If cont Then cont = pSubEntsFound > 0
+            If cont Then
                 TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(TORTERIOTranslate.getStringTranslated("SubEnts found: ") & pSubEntsFound.ToString, True, False, True)
             Else
                 TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(TORTERIOTranslate.getStringTranslated("No valid SubEnts found, process cancelled."), True, False, True)
             End If
 
-            If ModSpaceCmds Then
+            If cont Then
                 ' Reset so the flag now means at least one overlapping pair was found. n blocks
                 ' give n(n-1)/2 pair tests, e.g. 4 blocks give 6.
-                ModSpaceCmds = False
+                cont = False
                 For fcnt As Integer = 0 To pSubEntsFound - 1
                     Dim SubEnt1 As AppSubEnt = pAppSubEntList.Item(fcnt)
                     For ncnt As Integer = fcnt + 1 To pSubEntsFound - 1
                         Dim SubEnt2 As AppSubEnt = pAppSubEntList.Item(ncnt)
 
                         If SubEnt1.testIntersection(SubEnt2) Then
-                            ModSpaceCmds = True
+                            cont = True
                         End If
 
                     Next ncnt
                 Next fcnt
 
-                If Not ModSpaceCmds Then
+                If Not cont Then
                     TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(TORTERIOTranslate.getStringTranslated("No Lines found with a distance < ") & My.Settings.DisplayResultIntersection_SupportLine_PreselectionDist.ToString & TORTERIOTranslate.getStringTranslated(", process cancelled."), True, False, True)
                 End If
 
             End If
 
             Dim pDstLayerID As ObjectId = ObjectId.Null
-            If ModSpaceCmds Then
+            If cont Then
                 Dim pDstLayerName As String = DraroVexTools.getLayernameCombined(My.Settings.DisplayResultIntersection_LAYNAME)
                 pDstLayerID = TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct, pDoc.Database, pDstLayerName, My.Settings.DisplayResultIntersection_LAYCOLOR, -1, 0.0, "", True, True, 0S)
                 ' Results need a usable destination layer; otherwise nothing is created.
-                ModSpaceCmds = pDstLayerID.IsValid AndAlso Not pDstLayerID.IsErased
+                cont = pDstLayerID.IsValid AndAlso Not pDstLayerID.IsErased
             End If
 
-            If ModSpaceCmds Then
+            If cont Then
                 Dim pCreatedEntCount As Integer = 0
                 Dim pMaterialName As String = My.Settings.DisplayResultIntersection_MATNAME
 
@@ -516,19 +515,19 @@ Public Class DraroVexSolidTools
         If BlRef IsNot Nothing Then
             ExplodedObjects = New DBObjectCollection()
             pAppSubEnt = New AppSubEnt(BlRef.ObjectId)
-            Dim BlRefDefault As Boolean = True
-            If BlRefDefault Then
+            Dim ExplodeOK As Boolean = True
+            If ExplodeOK Then
                 Try
                     ' A block that cannot be exploded is skipped, and its entry holds nothing to
                     ' dispose.
                     BlRef.Explode(ExplodedObjects)
                 Catch ex As Exception
                     Debug.Print("Explode failed: " & ex.Message)
-                    BlRefDefault = False
+                    ExplodeOK = False
                 End Try
             End If
 
-            If BlRefDefault Then
+            If ExplodeOK Then
                 ' Both sides are upper-cased so the layer match ignores letter case.
                 Dim pLayer As String = DraroVexTools.getLayernameCombined(My.Settings.DisplayResultIntersection_SupportLine_LAYNAME).ToUpper
 
