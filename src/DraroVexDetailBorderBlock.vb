@@ -139,9 +139,9 @@ Public Class DraroVexDetailBorderBlock
                                 ' Guards against the same ObjectId appearing twice, because
                                 ' Dictionary.Add would throw on a duplicate key.
                                 If (DetailBorderBlocks.ContainsKey(qObjID) = False) Then
-                                    Dim SectDtAu As New DraroVexDetailBorderBlock(qObjID)
-                                    If SectDtAu IsNot Nothing AndAlso SectDtAu.isValid Then
-                                        DetailBorderBlocks.Add(qObjID, SectDtAu)
+                                    Dim newBorder As New DraroVexDetailBorderBlock(qObjID)
+                                    If newBorder IsNot Nothing AndAlso newBorder.isValid Then
+                                        DetailBorderBlocks.Add(qObjID, newBorder)
                                     End If
                                 End If
                             Next
@@ -188,12 +188,12 @@ Public Class DraroVexDetailBorderBlock
     Friend Shared Function findDetailBorderBlock(ByVal DetailID As String) As DraroVexDetailBorderBlock
         findDetailBorderBlock = Nothing
         If DetailBorderBlocks IsNot Nothing AndAlso DetailBorderBlocks.Count > 0 Then
-            Dim qDetAu As DraroVexDetailBorderBlock
-            For Each qDetAu In DetailBorderBlocks.Values
+            Dim qDet As DraroVexDetailBorderBlock
+            For Each qDet In DetailBorderBlocks.Values
                 ' Comparison is trimmed and case-insensitive; the first match in dictionary order
                 ' wins, so a duplicate ID returns only one border.
-                If qDetAu.DetailID.Trim.ToUpper = DetailID.Trim.ToUpper Then
-                    findDetailBorderBlock = qDetAu
+                If qDet.DetailID.Trim.ToUpper = DetailID.Trim.ToUpper Then
+                    findDetailBorderBlock = qDet
                     Exit For
                 End If
             Next

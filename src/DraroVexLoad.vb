@@ -338,9 +338,9 @@ Public Class DraroVexLoad
                         Dim detailId As Integer = DraroVexDetailBorderBlock.findDetailBorderBlock_HighestID(TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current, pAcTrans, My.Settings.SectionDetailBorder_IDPrefix)
 
                         detailId += 1
-                        Dim detailId1 As String = My.Settings.SectionDetailBorder_IDPrefix & detailId.ToString
+                        Dim newDetailId As String = My.Settings.SectionDetailBorder_IDPrefix & detailId.ToString
 
-                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(pAcTrans, pNewBl.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID, detailId1, False, False)
+                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(pAcTrans, pNewBl.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID, newDetailId, False, False)
 
                         pAcTrans.Commit()
                     Catch ex As Exception
@@ -399,14 +399,14 @@ Public Class DraroVexLoad
                     ' A VB array declared with bound Count holds Count + 1 elements. The extra
                     ' last slot takes the border block itself, so it is copied along with its
                     ' sub-entities.
-                    Dim eIDs1(eIDs.Count) As Autodesk.AutoCAD.DatabaseServices.ObjectId
+                    Dim copyIDs(eIDs.Count) As Autodesk.AutoCAD.DatabaseServices.ObjectId
                     Dim e As Integer = 0
                     For Each eid As Autodesk.AutoCAD.DatabaseServices.ObjectId In eIDs
-                        eIDs1(e) = eid
+                        copyIDs(e) = eid
                         e += 1
                     Next
-                    eIDs1(e) = pSelBlID
-                    Dim n_eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = DraroVexTools.CommandCOPY(eIDs1)
+                    copyIDs(e) = pSelBlID
+                    Dim n_eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = DraroVexTools.CommandCOPY(copyIDs)
 
                     If Not n_eIDs Is Nothing AndAlso n_eIDs.Count > 0 Then
 
@@ -427,9 +427,9 @@ Public Class DraroVexLoad
                                                 ' block's name gets a fresh detail ID. The Exit For
                                                 ' below stops after it, and all other copies keep
                                                 ' their attributes.
-                                                Dim detName2 As String = DraroVexDetailBorderBlock.getNextID(TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current, pAcTrans)
+                                                Dim newDetailId As String = DraroVexDetailBorderBlock.getNextID(TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current, pAcTrans)
 
-                                                TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(pAcTrans, pblref.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID, detName2, False, False)
+                                                TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(pAcTrans, pblref.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID, newDetailId, False, False)
                                                 Exit For
                                             End If
                                         End If
@@ -555,9 +555,9 @@ Public Class DraroVexLoad
             Try
                 pSelBlID = DraroVexTools.selectBlockByUser(My.Settings.PositionBlock_BLNAME, "Select Position-Block to copy: ", "This is not a block.", "This is not a Position-Block.", False)
                 If pSelBlID.IsValid Then
-                    Dim eIDs1() As Autodesk.AutoCAD.DatabaseServices.ObjectId = {pSelBlID}
+                    Dim copyIDs() As Autodesk.AutoCAD.DatabaseServices.ObjectId = {pSelBlID}
 
-                    Dim n_eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = DraroVexTools.CommandCOPY(eIDs1)
+                    Dim n_eIDs As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = DraroVexTools.CommandCOPY(copyIDs)
 
                 End If
 
@@ -833,9 +833,9 @@ Public Class DraroVexLoad
                             Dim p As New Autodesk.AutoCAD.EditorInput.PromptKeywordOptions(msg, "Y N")
                             p.AppendKeywordsToMessage = True
                             ' The last answer is the default. Without one, the default is Y.
-                            Dim lisViewsDef As String = My.Settings.PositionBlock_AlongPath_LastSelectedDisplayDetails
-                            If lisViewsDef.Trim.Length > 0 Then
-                                p.Keywords.Default = lisViewsDef
+                            Dim displayDetailsDef As String = My.Settings.PositionBlock_AlongPath_LastSelectedDisplayDetails
+                            If displayDetailsDef.Trim.Length > 0 Then
+                                p.Keywords.Default = displayDetailsDef
                             Else
                                 p.Keywords.Default = "Y"
                             End If
@@ -909,11 +909,10 @@ Public Class DraroVexLoad
                     Dim res As PromptResult = TORTERIOAcadConn.TORTERIOAcConn.AcadDocEditor_Current.GetKeywords(p)
 
                     If Not res Is Nothing AndAlso res.Status = PromptStatus.OK Then
-                        Dim x As String = res.StringResult
                         ' The translated "None" keyword means no prefix. Any other keyword or free
                         ' text is trimmed and used as the prefix, and then stored as the next
                         ' default.
-                        If x = TORTERIOTranslate.getStringTranslated("None") Then
+                        If res.StringResult = TORTERIOTranslate.getStringTranslated("None") Then
                             prefix = ""
                         Else
                             prefix = res.StringResult.Trim
@@ -1086,7 +1085,7 @@ Public Class DraroVexLoad
                                                 ' The counter is zero-padded to the number of digits
                                                 ' chosen. For example, startIndex 7 with digits
                                                 ' "000" gives "007".
-                                                Dim idone As String = Format(startIndex, digits)
+                                                Dim idCounter As String = Format(startIndex, digits)
 
                                                 Dim idnew As String = ""
 
@@ -1095,9 +1094,9 @@ Public Class DraroVexLoad
                                                     ' detail ID, separator, counter. For example, prefix
                                                     ' "P", separator "-", detail "D3" and counter "007"
                                                     ' give "P-D3-007".
-                                                    idnew = prefix & My.Settings.AppGlobal_IDSeperator & detailId & My.Settings.AppGlobal_IDSeperator & idone
+                                                    idnew = prefix & My.Settings.AppGlobal_IDSeperator & detailId & My.Settings.AppGlobal_IDSeperator & idCounter
                                                 Else
-                                                    idnew = prefix & My.Settings.AppGlobal_IDSeperator & idone
+                                                    idnew = prefix & My.Settings.AppGlobal_IDSeperator & idCounter
                                                 End If
 
                                                 ' An empty prefix leaves the ID starting with the
@@ -1144,7 +1143,7 @@ Public Class DraroVexLoad
 
                                             'get DetailId (or create and store in object)
                                             Dim detailId As String = TORTERIOAcTools.BlockRefGetAttValue(pAcTrans, pblRef.AttributeCollection, My.Settings.AppGlobal_ATTNAME_DetailID)
-                                            Dim idone As String = Format(startIndex, digits)
+                                            Dim idCounter As String = Format(startIndex, digits)
 
                                             Dim idnew As String = ""
 
@@ -1160,9 +1159,9 @@ Public Class DraroVexLoad
                                             End If
 
                                             If detailBorderFound Then
-                                                idnew = prefix & My.Settings.AppGlobal_IDSeperator & detailId & My.Settings.AppGlobal_IDSeperator & idone
+                                                idnew = prefix & My.Settings.AppGlobal_IDSeperator & detailId & My.Settings.AppGlobal_IDSeperator & idCounter
                                             Else
-                                                idnew = prefix & My.Settings.AppGlobal_IDSeperator & idone
+                                                idnew = prefix & My.Settings.AppGlobal_IDSeperator & idCounter
                                             End If
 
                                             Do Until My.Settings.AppGlobal_IDSeperator = "" OrElse Not idnew.StartsWith(My.Settings.AppGlobal_IDSeperator)
@@ -1320,13 +1319,13 @@ Public Class DraroVexLoad
                                 If DraroVexDetailBorderBlock.DetailBorderBlocks.ContainsKey(oldid) Then
                                     DraroVexDetailBorderBlock.DetailBorderBlocks.Remove(oldid)
                                 End If
-                                Dim ent2 As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.getCreateItem(oldid)
-                                If Not ent2 Is Nothing AndAlso ent2.isValid Then
-                                    DraroVexDetailBorderBlock.DetailBorderBlocks.Add(oldid, ent2)
+                                Dim origBorder As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.getCreateItem(oldid)
+                                If Not origBorder Is Nothing AndAlso origBorder.isValid Then
+                                    DraroVexDetailBorderBlock.DetailBorderBlocks.Add(oldid, origBorder)
                                 End If
-                                Dim ent3 As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.getCreateItem(idToTransform)
-                                If Not ent3 Is Nothing AndAlso ent3.isValid Then
-                                    DraroVexDetailBorderBlock.DetailBorderBlocks.Add(idToTransform, ent3)
+                                Dim cloneBorder As DraroVexDetailBorderBlock = DraroVexDetailBorderBlock.getCreateItem(idToTransform)
+                                If Not cloneBorder Is Nothing AndAlso cloneBorder.isValid Then
+                                    DraroVexDetailBorderBlock.DetailBorderBlocks.Add(idToTransform, cloneBorder)
                                 End If
 
                                 Diagnostics.Debug.Print("")

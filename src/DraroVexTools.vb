@@ -157,7 +157,7 @@ Public Class DraroVexTools
                             Dim SelectionObj_Options2 As New PromptDoubleOptions(TORTERIOTranslate.getStringTranslated("Distance on alignment: "))
                             SelectionObj_Options2.AllowNegative = False
                             SelectionObj_Options2.AllowNone = False
-                            Do Until 1 = 2
+                            Do
                                 Dim RetDist2 As PromptDoubleResult = TORTERIOAcConn.AcadDocEditor_Current.GetDouble(SelectionObj_Options2)
                                 If RetDist2 IsNot Nothing Then
                                     If RetDist2.Status = PromptStatus.OK Then
